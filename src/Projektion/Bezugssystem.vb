@@ -232,7 +232,7 @@ Namespace Projektion
 
         Public Function AlsDatumswechsel() As Datumswechsel
             If Hat("towgs84") Then
-                Dim Brocken = Text("towgs84").Split(","c, StringSplitOptions.None)
+                Dim Brocken = Text("towgs84").Split({","c}, StringSplitOptions.None)
                 If Brocken.Length < 3 Then Throw New Proj4Ausnahme("+towgs84 nennt weniger als drei Werte.", _Angabe)
                 ' Four to six values are read as three parameters, and anything past the seventh
                 ' is ignored.

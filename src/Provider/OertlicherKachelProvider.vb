@@ -219,7 +219,7 @@ Namespace Provider
           ' Besser die bounds als Tabelle metadata verwenden [westlich, südlich, östlich, nördlich]
           Dim BoundsText As String = AlsText(Verbindung, "SELECT value FROM metadata WHERE name='bounds'").Trim
           If BoundsText <> "" Then
-            Dim Teile() As String = BoundsText.Split(","c, StringSplitOptions.None)
+            Dim Teile() As String = BoundsText.Split({","c}, StringSplitOptions.None)
             If Teile.Length = 4 Then
               Dim w, s, o, n As Double
               If Double.TryParse(Teile(0).Trim, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, w) AndAlso

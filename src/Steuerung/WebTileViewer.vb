@@ -2780,6 +2780,66 @@ Namespace Steuerung
         End Sub
 
         ''' <summary>
+        ''' Übernimmt das geholte Vollbild im UI-Thread
+        ''' </summary>
+        ''' <param name="Bild">geholtes Bild, <c>Nothing</c> wenn nichts geholt wurde</param>
+        ''' <param name="Unbrauchbar">Wenn <c>True</c> ist das bisherige Vollbild zu verwerfen</param>
+        ''' <param name="Ausschnitt">Ausschnitt des Bildes</param>
+        ''' <param name="Anforderung">Ausschnitt der Anforderung</param>
+        ''' <param name="Breite">Breite der Anforderung</param>
+        ''' <param name="Hoehe">Höhe der Anforderung</param>
+        ''' <param name="Kennung">Kennung des Kartendienstes der Anforderung</param>
+        Private Sub UebernimmVollbild(Bild As Drawing.Image, Unbrauchbar As Boolean,
+                                      Ausschnitt As RechteckLatLng, Anforderung As RechteckLatLng,
+                                      Breite As Integer, Hoehe As Integer, Kennung As Guid)
+
+            ' Läuft im Threadpool, daher wie bei ZeichneNeu in den UI-Thread wechseln
+            Try
+                If Me.IsDisposed OrElse Not Me.IsHandleCreated Then
+                    Bild?.Dispose()
+                    Return
+                End If
+                BeginInvoke(New Action(Sub()
+
+                                           ' Das Holen ist beendet
+                                           _VollbildHolenLaeuft = False
+
+                                           ' Entsorgt oder inzwischen ein anderer Dienst: Bild nicht mehr gebraucht
+                                           If Me.IsDisposed OrElse _Dienst Is Nothing OrElse _Dienst.KachelKennung <> Kennung Then
+                                               Bild?.Dispose()
+                                               Return
+                                           End If
+
+                                           If Unbrauchbar Then
+                                               ' Das bisherige Vollbild verwerfen, aber für dieselbe
+                                               ' Anforderung nicht erneut holen
+                                               Bild?.Dispose()
+                                               VerwirfVollbild()
+                                               _VollbildAnforderung_Ausschnitt = Anforderung
+                                               _VollbildAnforderung_Breite = Breite
+                                               _VollbildAnforderung_Hoehe = Hoehe
+                                               _VollbildAnforderung_Kennung = Kennung
+                                           ElseIf Bild IsNot Nothing Then
+                                               ' Neues Bild merken, das alte entsorgen
+                                               Dim oAlt As Drawing.Image = _Vollbild
+                                               _Vollbild = Bild
+                                               _Vollbild_Ausschnitt = Ausschnitt
+                                               _Vollbild_Kennung = Kennung
+                                               oAlt?.Dispose()
+                                           End If
+
+                                           ' Neu malen
+                                           Invalidate()
+
+                                       End Sub))
+            Catch
+                ' Das Steuerelement kann zwischenzeitlich entsorgt worden sein
+                Bild?.Dispose()
+            End Try
+
+        End Sub
+
+        ''' <summary>
         ''' Veraltetes Vollbild löschen. 
         ''' </summary>
         ''' <remarks>
