@@ -134,3 +134,74 @@ Friend Class ZaehlDienst
     End Function
 
 End Class
+
+''' <summary>
+''' Der Stand-in-Server für Kacheln und WMS, einmal für alle Tests gestartet.
+''' </summary>
+Friend Module Server
+
+    Private ReadOnly _Stub As New Lazy(Of Kachelserver)(Function() New Kachelserver(Kachelserver.FreierPort()))
+
+    Friend ReadOnly Property Stub As Kachelserver
+        Get
+            Return _Stub.Value
+        End Get
+    End Property
+
+End Module
+
+''' <summary>
+''' Ein eigener Server der Tests, der nach Vorgabe falsch antwortet und die Anfragen mitschreibt.
+''' </summary>
+Friend NotInheritable Class Pruefserver
+    Implements IDisposable
+
+    Private ReadOnly _Hoerer As New Net.HttpListener()
+    Public ReadOnly Anschrift As String
+    ''' <summary>
+    ''' Pfad und Kopfzeilen jeder Anfrage.
+    ''' </summary>
+    Public ReadOnly Anfragen As New List(Of KeyValuePair(Of String, Specialized.NameValueCollection))
+
+    Public Sub New(Antworte As Action(Of Net.HttpListenerContext))
+        Anschrift = "http://127.0.0.1:" & Kachelserver.FreierPort() & "/"
+        _Hoerer.Prefixes.Add(Anschrift)
+        _Hoerer.Start()
+        Dim Empfang As New Threading.Thread(
+            Sub()
+                Do While _Hoerer.IsListening
+                    Try
+                        Dim Anfrage = _Hoerer.GetContext()
+                        SyncLock Anfragen
+                            Anfragen.Add(New KeyValuePair(Of String, Specialized.NameValueCollection)(
+                                Anfrage.Request.Url.PathAndQuery, New Specialized.NameValueCollection(Anfrage.Request.Headers)))
+                        End SyncLock
+                        Threading.ThreadPool.QueueUserWorkItem(Sub() Antworte(Anfrage))
+                    Catch
+                        Return
+                    End Try
+                Loop
+            End Sub) With {.IsBackground = True}
+        Empfang.Start()
+    End Sub
+
+    Public ReadOnly Property Anzahl As Integer
+        Get
+            SyncLock Anfragen
+                Return Anfragen.Count
+            End SyncLock
+        End Get
+    End Property
+
+    Public Shared Sub Sende(Anfrage As Net.HttpListenerContext, Status As Integer, Optional Inhaltstyp As String = "image/png", Optional Daten As Byte() = Nothing)
+        Anfrage.Response.StatusCode = Status
+        Anfrage.Response.ContentType = Inhaltstyp
+        If Daten IsNot Nothing Then Anfrage.Response.OutputStream.Write(Daten, 0, Daten.Length)
+        Anfrage.Response.Close()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _Hoerer.Close()
+    End Sub
+
+End Class
