@@ -194,8 +194,17 @@ Public NotInheritable Class Kachelserver
         End Using
     End Sub
 
-    Private Function Kartenanschrift() As XElement
-        Return <Get><OnlineResource xmlns:xlink="http://www.w3.org/1999/xlink" xlink:type="simple" xlink:href=<%= Anschrift & "wms?" %>/></Get>
+    ''' <summary>
+    ''' Der Abschnitt Request mit den Formaten und der Anschrift für GetMap.
+    ''' </summary>
+    Private Function Anforderungen() As XElement
+        Return <Request>
+                   <GetMap>
+                       <Format>image/png</Format>
+                       <Format>image/jpeg</Format>
+                       <DCPType><HTTP><Get><OnlineResource xmlns:xlink="http://www.w3.org/1999/xlink" xlink:type="simple" xlink:href=<%= Anschrift & "wms?" %>/></Get></HTTP></DCPType>
+                   </GetMap>
+               </Request>
     End Function
 
     Private Function Faehigkeiten111() As XDocument
@@ -207,13 +216,7 @@ Public NotInheritable Class Kachelserver
                        <OnlineResource xmlns:xlink="http://www.w3.org/1999/xlink" xlink:href=<%= Anschrift %>/>
                    </Service>
                    <Capability>
-                       <Request>
-                           <GetMap>
-                               <Format>image/png</Format>
-                               <Format>image/jpeg</Format>
-                               <DCPType><HTTP><%= Kartenanschrift() %></HTTP></DCPType>
-                           </GetMap>
-                       </Request>
+                       <%= Anforderungen() %>
                        <Layer>
                            <Title>Kachelserver</Title>
                            <SRS>EPSG:3857</SRS>
@@ -235,13 +238,7 @@ Public NotInheritable Class Kachelserver
                                <OnlineResource xmlns:xlink="http://www.w3.org/1999/xlink" xlink:href=<%= Anschrift %>/>
                            </Service>
                            <Capability>
-                               <Request>
-                                   <GetMap>
-                                       <Format>image/png</Format>
-                                       <Format>image/jpeg</Format>
-                                       <DCPType><HTTP><%= Kartenanschrift() %></HTTP></DCPType>
-                                   </GetMap>
-                               </Request>
+                               <%= Anforderungen() %>
                                <Layer>
                                    <Title>Kachelserver</Title>
                                    <CRS>EPSG:3857</CRS>
