@@ -18,6 +18,8 @@ Public Class AnzeigeTests
         Public Overrides ReadOnly Property Kennung As Guid = Guid.NewGuid()
         Public Overrides ReadOnly Property Name As String = "Bilddienst"
         Public Overrides ReadOnly Property Projektion As Projektion.Projektion = MercatorProjektion.Instanz
+        Public MeldetUnbrauchbar As Boolean = False
+        Public Abrufe As Integer = 0
 
         Public Overrides ReadOnly Property LiefertVollbild As Boolean
             Get
@@ -32,6 +34,8 @@ Public Class AnzeigeTests
         Public Overrides Function HoleVollbild(EckeObenLinks As PunktLatLng, EckeUntenRechts As PunktLatLng,
                                                Breite As Integer, Hoehe As Integer, Zoom As Integer,
                                                ByRef Unbrauchbar As Boolean) As Image
+            Threading.Interlocked.Increment(Abrufe)
+            Unbrauchbar = MeldetUnbrauchbar
             Dim Bild As New Bitmap(Breite, Hoehe)
             Using g As Graphics = Graphics.FromImage(Bild)
                 g.Clear(Color.Green)
@@ -80,6 +84,29 @@ Public Class AnzeigeTests
                 Karte.Ebenen.Add(Ebene)
                 Assert.True(WarteBis(Function() Gleicht(Karte.BackColor, FarbeAuf(Karte, 128, 128))))
                 Assert.True(Gleicht(Color.Blue, FarbeAuf(Karte, 50, 50)))
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EinUnbrauchbaresVollbildWirdVerworfen()
+        Dim Dienst As New BildDienst()
+        Using Karte As New WebTileViewer()
+            Karte.Dienst = Dienst
+            Using Fenster = ZeigeIn(Karte)
+                Assert.True(WarteBis(Function() Gleicht(Color.Green, FarbeAuf(Karte, 128, 128))))
+                Dim Verworfen As Integer = 0
+                AddHandler Karte.VollbildUnbrauchbar, Sub() Verworfen += 1
+
+                ' Der Dienst erklärt das Bild für unbrauchbar: das alte verschwindet
+                Dienst.MeldetUnbrauchbar = True
+                Karte.Position = New PunktLatLng(Karte.Position.Lat, Karte.Position.Lng + 0.1)
+                Assert.True(WarteBis(Function() Verworfen = 1 AndAlso Gleicht(Karte.BackColor, FarbeAuf(Karte, 128, 128))))
+                ' und derselbe Ausschnitt wird nicht wieder angefordert
+                Dim Abrufe As Integer = Dienst.Abrufe
+                WarteBis(Function() False, 500)
+                Assert.Equal(Abrufe, Dienst.Abrufe)
+                Assert.Equal(1, Verworfen)
             End Using
         End Using
     End Sub
