@@ -12,8 +12,8 @@ Friend Module Hilfen
     ''' <summary>
     ''' Eine einfarbige PNG-Kachel.
     ''' </summary>
-    Friend Function Kachelbild(Farbe As Color, Optional Kante As Integer = 256) As Byte()
-        Using Bild As New Bitmap(Kante, Kante)
+    Friend Function Kachelbild(Farbe As Color) As Byte()
+        Using Bild As New Bitmap(256, 256)
             Using g As Graphics = Graphics.FromImage(Bild)
                 g.Clear(Farbe)
             End Using
