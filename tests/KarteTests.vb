@@ -262,6 +262,34 @@ Public Class KarteTests
             Assert.True(Feld())
             Karte.Bewege(10, 10)
             Assert.False(Feld())
+
+            ' Schrift und Farbe der Markierung: Höhe des hellen Feldes am linken Rand, blaue und
+            ' dunkle Punkte am Anfang des Textes
+            Dim Masse = Function()
+                            Dim Hoehe = 0, Blau = 0, Dunkel = 0
+                            Using Aufnahme As Bitmap = DirectCast(Karte.AlsBild(), Bitmap)
+                                For y = 0 To 127
+                                    Dim Rand = Aufnahme.GetPixel(139, y)
+                                    If Rand.R < 200 OrElse Rand.G < 200 OrElse Rand.B < 200 Then Continue For
+                                    Hoehe += 1
+                                    For x = 140 To 160
+                                        Dim Punkt = Aufnahme.GetPixel(x, y)
+                                        If Punkt.B > 150 AndAlso Punkt.R < 100 Then Blau += 1
+                                        If Punkt.R < 80 AndAlso Punkt.G < 80 AndAlso Punkt.B < 80 Then Dunkel += 1
+                                    Next
+                                Next
+                            End Using
+                            Return {Hoehe, Blau, Dunkel}
+                        End Function
+            Nadel.HinweisZeigen = HinweisArt.Immer
+            Dim Vorgabe = Masse()
+            Assert.Equal(0, Vorgabe(1))
+            Assert.True(Vorgabe(2) > 0)
+            Nadel.HinweisFarbe = Color.Blue
+            Nadel.HinweisSchrift = New Font(Karte.Font.FontFamily, 24, FontStyle.Bold)
+            Dim Eigen = Masse()
+            Assert.True(Eigen(1) > 0)
+            Assert.True(Eigen(0) > Vorgabe(0) + 10)
         End Using
     End Sub
 

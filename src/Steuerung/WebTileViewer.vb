@@ -1248,8 +1248,11 @@ Namespace Steuerung
             ' Bildschirmposition der Markierung
             Dim oLO As Drawing.Point = NachBildschirm(Zeichen.Position)
 
+            ' Schrift der Markierung, sonst die des Steuerelements
+            Dim oSchrift As Drawing.Font = If(Zeichen.HinweisSchrift, Font)
+
             ' Höhe und Länge des Textfeldes
-            Dim gr As Drawing.SizeF = Zeichenflaeche.MeasureString(Zeichen.Hinweis, Font)
+            Dim gr As Drawing.SizeF = Zeichenflaeche.MeasureString(Zeichen.Hinweis, oSchrift)
 
             ' Das Feld, in dem alles steht
             Dim oFeld As New Drawing.Rectangle(oLO.X + 10,
@@ -1269,9 +1272,9 @@ Namespace Steuerung
                 Zeichenflaeche.DrawRectangle(oStift, oFeld)
             End Using
 
-            ' schwarzer Text
-            Using oPinsel As New Drawing.SolidBrush(Drawing.Color.Black)
-                Zeichenflaeche.DrawString(Zeichen.Hinweis, Font,
+            ' Text in der Hinweisfarbe der Markierung, sonst schwarz
+            Using oPinsel As New Drawing.SolidBrush(If(Zeichen.HinweisFarbe.IsEmpty, Drawing.Color.Black, Zeichen.HinweisFarbe))
+                Zeichenflaeche.DrawString(Zeichen.Hinweis, oSchrift,
                                           oPinsel,
                                           oFeld.X + 4,
                                           oFeld.Y + 2)
