@@ -2,7 +2,7 @@ Imports NORNERIO.Standard.WebTile.Geometrie
 Imports NORNERIO.Standard.WebTile.Kacheln
 
 ''' <summary>
-''' Der SQL-Kachelspeicher auf SQLite und PostgreSQL, mit dem Kachelverwalter davor.
+''' Der SQL-Kachelspeicher auf SQLite, PostgreSQL und Oracle (Stand-in), mit dem Kachelverwalter davor.
 ''' </summary>
 Public Class DatenbankTests
 
@@ -24,6 +24,22 @@ Public Class DatenbankTests
     <Fact>
     Public Sub PostgreSqlSpeichertKacheln()
         PruefeSpeicher(DatenbankSpeicher.FuerPostgreSql(PostgreSqlVerbindung))
+    End Sub
+
+    <Fact>
+    Public Sub OracleSpeichertKacheln()
+        Dim Verbindung As String = "Data Source=" & IO.Path.Combine(NeuerOrdner(), "kacheln.db") & ";User Id=kacheln;Password=kacheln"
+        Dim Speicher = DatenbankSpeicher.FuerOracle(Verbindung)
+        Assert.Same(SqlDialekt.Oracle, Speicher.Dialekt)
+        PruefeSpeicher(Speicher)
+
+        ' Ein neuer Speicher auf derselben Datei findet die Tabelle über USER_TABLES wieder
+        Using Wieder = DatenbankSpeicher.FuerOracle(Verbindung)
+            Dim Dienst As Guid = Guid.NewGuid()
+            Assert.True(Wieder.Schreib(Dienst, New KachelPunkt(1, 2), 3, {5}), Wieder.LetzterFehler)
+            Wieder.Dispose()
+            Assert.Equal(New Byte() {5}, Wieder.Lies(Dienst, New KachelPunkt(1, 2), 3))
+        End Using
     End Sub
 
     Private Shared Sub PruefeSpeicher(Speicher As DatenbankSpeicher)

@@ -117,12 +117,11 @@ Public Class KachelspeicherTests
             Assert.False(Sqlite.Schreib(Guid.NewGuid(), Kachel, 1, Nothing))
         End Using
 
-        ' Leere Angaben liefern keinen Speicher, ebenso ein fehlender Treiber
+        ' Leere Angaben liefern keinen Speicher
         Assert.Null(DatenbankSpeicher.FuerOrdner(" "))
         Assert.Null(DatenbankSpeicher.FuerSqlServer(""))
         Assert.Null(DatenbankSpeicher.FuerPostgreSql(Nothing))
         Assert.Null(DatenbankSpeicher.FuerOracle(""))
-        Assert.Null(DatenbankSpeicher.FuerOracle("Data Source=x"))
     End Sub
 
 End Class
