@@ -63,7 +63,7 @@ Public NotInheritable Class Kachelserver
             Catch
                 Return
             End Try
-            Threading.ThreadPool.QueueUserWorkItem(Sub() Beantworte(Anfrage))
+            Beantworte(Anfrage)
         Loop
     End Sub
 
