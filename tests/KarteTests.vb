@@ -178,6 +178,27 @@ Public Class KarteTests
             Karte.AlsBild().Dispose()
             Assert.True(WarteBis(Function() Fertig))
             Assert.Equal(Vorher + 4, Dienst.Aufrufe)
+
+            ' Ein Wechsel während des Ladens zu Kacheln, die schon da sind, beendet das Laden
+            Using Server As New Pruefserver(Sub(Anfrage)
+                                                Threading.Thread.Sleep(500)
+                                                Try
+                                                    Pruefserver.Sende(Anfrage, 404, "text/plain")
+                                                Catch ex As ObjectDisposedException
+                                                    ' Der Test hat den Server dann schon geschlossen
+                                                End Try
+                                            End Sub)
+                Dim Begonnen As Integer = 0
+                AddHandler Karte.LadenBegonnen, Sub() Begonnen += 1
+                Karte.Dienst = New UrlKachelProvider(Guid.NewGuid(), "Langsam", MercatorProjektion.Instanz, Server.Anschrift & "{z}/{x}/{y}.png", 0, 19)
+                Karte.AlsBild().Dispose()
+                Assert.Equal(1, Begonnen)
+                Fertig = False
+                Karte.Dienst = Dienst
+                Karte.AlsBild().Dispose()
+                Assert.True(WarteBis(Function() Fertig, 3000))
+                Assert.Equal(1, Begonnen)
+            End Using
         End Using
     End Sub
 
@@ -340,6 +361,13 @@ Public Class KarteTests
             Assert.Equal({"unten", "unten", "unten"}, Treffer())
             Ebenen(0).NimmtTreffer = False
             Assert.Equal(New Object() {Nothing, Nothing, Nothing}, Treffer())
+
+            ' Ein Kreis mit eigener Größe wird auf seiner ganzen Fläche getroffen
+            Dim Kreise As New Kartenebene("Kreise")
+            Kreise.Markierungen.Add(New Markierung(Stelle(Karte, 60, 100), Nadelart.Kreis) With {.Groesse = New Size(40, 40)})
+            Karte.Ebenen.Add(Kreise)
+            Assert.Same(Kreise.Markierungen(0), Karte.MarkierungAn(New Point(75, 100)))
+            Assert.Null(Karte.MarkierungAn(New Point(60, 125)))
         End Using
     End Sub
 

@@ -98,6 +98,8 @@ Public Class ProjektionTests
         Assert.Equal(New KachelGroesse(8, 8), Mercator.KachelRaster(3))
         Dim Liste = Mercator.Kachelliste(RechteckLatLng.AusKanten(0, 10, 10, 0), 5)
         Assert.Equal({New KachelPunkt(16, 15), New KachelPunkt(16, 16)}, Liste)
+        ' Der ganze gültige Bereich auf Stufe 0 ist eine Kachel, ohne Spalte und Zeile dahinter
+        Assert.Equal({New KachelPunkt(0, 0)}, Mercator.Kachelliste(Mercator.Gueltig, 0))
     End Sub
 
     <Fact>

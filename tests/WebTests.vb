@@ -196,8 +196,8 @@ Public Class WebTests
         Dim Bereich As RechteckLatLng = RechteckLatLng.AusKanten(0, 10, 10, 0)
         Dim Dienst As New UrlKachelProvider(Guid.NewGuid(), "Stub", MercatorProjektion.Instanz, Vorlage, 0, 19)
         Using Ergebnis = KartenBild.Erzeuge(Dienst, Bereich, 300, 200)
-            ' Auf Stufe 6 wäre der Bereich breiter und höher als das Bild
-            Assert.Equal(5, Ergebnis.Zoom)
+            ' Auf Stufe 5 wäre der Bereich höher als das Bild und würde abgeschnitten
+            Assert.Equal(4, Ergebnis.Zoom)
             Assert.Equal(New Size(300, 200), Ergebnis.Bild.Size)
             Assert.True(Ergebnis.Vollstaendig)
         End Using

@@ -238,7 +238,7 @@ Namespace Kacheln
         ''' <summary>
         ''' Auf einem Microsoft-SQL-Server; der Treiber <c>Microsoft.Data.SqlClient</c> ist fest
         ''' eingebunden. Ist im Verbindungstext keine Verschlüsselung angegeben, wird sie auf
-        ''' optional gesetzt.
+        ''' verpflichtend gesetzt.
         ''' </summary>
         Public Shared Function FuerSqlServer(Verbindungstext As String) As DatenbankSpeicher
             If String.IsNullOrWhiteSpace(Verbindungstext) Then Return Nothing
@@ -247,7 +247,7 @@ Namespace Kacheln
             ' ShouldSerialize is True only when the text names Encrypt itself, so an explicit
             ' setting is left as given.
             If Not Baukasten.ShouldSerialize(NameOf(Baukasten.Encrypt)) Then
-                Baukasten.Encrypt = Microsoft.Data.SqlClient.SqlConnectionEncryptOption.Optional
+                Baukasten.Encrypt = Microsoft.Data.SqlClient.SqlConnectionEncryptOption.Mandatory
                 Verbindungstext = Baukasten.ConnectionString
             End If
             ' The lambda captures the final text. Each call of the factory returns a new, unopened

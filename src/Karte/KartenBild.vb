@@ -39,8 +39,9 @@ Namespace Karte
             Dim UeberschussZoom As Integer = -1
             Dim UeberschussObenLinks As New KachelPunkt
             Dim UeberschussUntenRechts As New KachelPunkt
-            ' Zooms are tried from highest to lowest. A zoom is skipped only when the extent is
-            ' wider and also taller than the target in pixels.
+            ' Zooms are tried from highest to lowest. A zoom is skipped when the extent is wider
+            ' and also taller than the target in pixels, or, without AufAusschnittZoomen, when it
+            ' is wider or taller, since the window is then not enlarged to hold it.
             For Zoom As Integer = Dienst.MaxZoom To Dienst.MinZoom Step -1
                 Dim ObenLinks As KachelPunkt = Projektion.NachBildpunkt(Ausschnitt.Oben, Ausschnitt.Links, Zoom)
                 Dim UntenRechts As KachelPunkt = Projektion.NachBildpunkt(Ausschnitt.Unten, Ausschnitt.Rechts, Zoom)
@@ -50,7 +51,8 @@ Namespace Karte
                 Dim PixelBreite As Long = UntenRechts.X - ObenLinks.X
                 Dim PixelHoehe As Long = UntenRechts.Y - ObenLinks.Y
                 If PixelBreite <= 0 OrElse PixelHoehe <= 0 Then Continue For
-                If PixelBreite > Breite AndAlso PixelHoehe > Hoehe Then
+                If PixelBreite > Breite AndAlso PixelHoehe > Hoehe OrElse
+                   Not AufAusschnittZoomen AndAlso (PixelBreite > Breite OrElse PixelHoehe > Hoehe) Then
                     Continue For
                 End If
                 Dim Mitte As New KachelPunkt((UntenRechts.X + ObenLinks.X) / 2, (UntenRechts.Y + ObenLinks.Y) / 2)

@@ -281,9 +281,11 @@ Namespace Projektion
                         Throw New Proj4Ausnahme("Bei +proj=merc wird ein Versatz nicht geführt.", _Angabe)
                     End If
                     Dim Ell As Ellipsoid = AlsEllipsoid()
-                    ' Only the spherical form is computed, so any flattening is rejected rather
-                    ' than silently ignored.
+                    ' Only the spherical form with the fixed radius and scale 1 is computed, so any
+                    ' flattening, other radius or scale factor is rejected rather than silently
+                    ' ignored.
                     If Ell.F <> 0.0 Then Throw New Proj4Ausnahme("Bei +proj=merc wird nur die Rechnung auf der Kugel geführt; die Angabe nennt ein abgeplattetes Ellipsoid.", _Angabe)
+                    If Ell.A <> 6378137.0 OrElse Zahl("k_0", Zahl("k", 1.0)) <> 1.0 Then Throw New Proj4Ausnahme("Bei +proj=merc wird nur die Kugel mit 6378137 m Halbmesser und dem Massstab 1 geführt.", _Angabe)
                     Return WebMercatorMeter.Instanz
                 Case "longlat"
                     If Zahl("lon_0", 0.0) <> 0.0 OrElse Zahl("x_0", 0.0) <> 0.0 OrElse Zahl("y_0", 0.0) <> 0.0 Then

@@ -25,7 +25,7 @@ Namespace Projektion
                 Return New KachelPunkt(0, 0)
             End If
             ' Floor rounds negative positions down: pixel -1 with width 256 gives tile -1, not 0.
-            Return New KachelPunkt(CLng(Math.Floor(Bildpunkt.X / kachelBreite)), CLng(Math.Floor(Bildpunkt.Y / kachelBreite)))
+            Return New KachelPunkt(CLng(Math.Floor(Bildpunkt.X / kachelBreite)), CLng(Math.Floor(Bildpunkt.Y / KachelGroesse.Hoehe)))
         End Function
 
         ' Für Bildpunkt die praktische Vorgabe als PunktLatLng. Die angesprochene Funktion ist die rohe.
@@ -63,6 +63,11 @@ Namespace Projektion
             Dim liste As New List(Of KachelPunkt)
             Dim oberesLinkesKachelEck As KachelPunkt = BildpunktZuKachel(NachBildpunkt(Bereich.Oben, Bereich.Links, Zoom))
             Dim unteresRechtesKachelEck As KachelPunkt = BildpunktZuKachel(NachBildpunkt(Bereich.Unten, Bereich.Rechts, Zoom))
+            ' The east and south edge of the raster is the end of the last tile, not a tile of
+            ' its own; as in the viewer, a raster size of 0 means no limit.
+            Dim raster As KachelGroesse = KachelRaster(Zoom)
+            If raster.Breite > 0 Then unteresRechtesKachelEck.X = Math.Min(unteresRechtesKachelEck.X, raster.Breite - 1)
+            If raster.Hoehe > 0 Then unteresRechtesKachelEck.Y = Math.Min(unteresRechtesKachelEck.Y, raster.Hoehe - 1)
 
             ' Both ends inclusive, row by row; if the lower-right tile lies left of or above the
             ' upper-left one, the list is empty. The area is not clipped to Gueltig.

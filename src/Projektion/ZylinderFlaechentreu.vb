@@ -19,8 +19,9 @@ Namespace Projektion
             ' Eastings are multiplied by this parallel-radius ratio and northings divided by it,
             ' so areas are preserved. The scale is true along ±Bezugsbreite.
             _Faktor = Math.Cos(b) / Math.Sqrt(1 - Koerper.E2 * Math.Pow(Math.Sin(b), 2))
-            ' Both directions divide by _Faktor, so it must be positive.
-            If _Faktor <= 0 Then Throw New Proj4Ausnahme("Der längentreue Breitenkreis darf nicht auf dem Pol liegen.", "+proj=cea +lat_ts=" & Bezugsbreite.ToString(System.Globalization.CultureInfo.InvariantCulture))
+            ' Both directions divide by _Faktor, so it must be positive; on the pole the cosine
+            ' leaves only a rounding remainder above zero.
+            If _Faktor <= 0 OrElse Math.Abs(Bezugsbreite) >= 90 Then Throw New Proj4Ausnahme("Der längentreue Breitenkreis darf nicht auf dem Pol liegen.", "+proj=cea +lat_ts=" & Bezugsbreite.ToString(System.Globalization.CultureInfo.InvariantCulture))
         End Sub
 
         Public Overrides Sub NachMeter(ByVal Lat As Double, ByVal Lng As Double, ByRef Ost As Double, _

@@ -398,19 +398,19 @@ Namespace Provider
         ''' </summary>
         Private Shared Sub Zeichne(Stift As Graphics, Bild As Image, Freifarbe As Integer)
             If Freifarbe = 0 Then
-                Stift.DrawImage(Bild, 0, 0)
+                Stift.DrawImage(Bild, 0, 0, Bild.Width, Bild.Height)
             Else
                 ' Only a Bitmap can be made see-through here. Any other image is drawn fully
                 ' opaque.
                 Dim Bitbild = TryCast(Bild, Bitmap)
                 If Bitbild Is Nothing Then
-                    Stift.DrawImage(Bild, 0, 0)
+                    Stift.DrawImage(Bild, 0, 0, Bild.Width, Bild.Height)
                 Else
                     ' FromWin32 reads the value as 0x00BBGGRR, so &H0000FF is red and &HFFFFFF is
                     ' white. Because 0 means "no colour", black can never be made see-through.
                     ' MakeTransparent changes this bitmap itself.
                     Bitbild.MakeTransparent(Drawing.ColorTranslator.FromWin32(Freifarbe))
-                    Stift.DrawImage(Bitbild, 0, 0)
+                    Stift.DrawImage(Bitbild, 0, 0, Bitbild.Width, Bitbild.Height)
                 End If
             End If
         End Sub

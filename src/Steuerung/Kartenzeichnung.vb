@@ -369,9 +369,11 @@ Namespace Steuerung
                 ' unless it was set explicitly.
                 r = New Drawing.Rectangle(Stelle.X + rg.X, Stelle.Y + rg.Y, g.Width, g.Height)
             Else
-                ' Cross and circle are centred on the position; for pins and arrows the box lies
-                ' entirely above it.
-                If Me.SitztMittig Then
+                ' Cross and circle are centred on the position, the circle at Groesse as drawn;
+                ' for pins and arrows the box lies entirely above it.
+                If _Art = Nadelart.Kreis Then
+                    r = New Drawing.Rectangle(Stelle.X - g.Width \ 2, Stelle.Y - g.Height \ 2, g.Width, g.Height)
+                ElseIf Me.SitztMittig Then
                     r = New Drawing.Rectangle(Stelle.X - Me.Breite \ 2, Stelle.Y - Me.Hoehe \ 2, Me.Breite, Me.Hoehe)
                 Else
                     r = New Drawing.Rectangle(Stelle.X - Me.Breite \ 2, Stelle.Y - Me.Hoehe, Me.Breite, Me.Hoehe)

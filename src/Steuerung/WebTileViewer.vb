@@ -1913,10 +1913,14 @@ Namespace Steuerung
         ''' </summary>
         Private Sub LeereWarteschlange()
 
+            ' Dropped pending tiles end the loading that LadenBegonnen announced; the stale jobs
+            ' return silently, and the new view raises LadenBegonnen again if it loads.
+            Dim lLiefNoch As Boolean
             ' sperren
             SyncLock _Sperre
 
                 ' Ausstehende streichen
+                lLiefNoch = (_Ausstehend.Count > 0)
                 _Ausstehend.Clear()
                 ' Clearing the failures too means tiles that failed before are tried again after
                 ' every zoom change, service change or NeuLaden.
@@ -1926,6 +1930,7 @@ Namespace Steuerung
                 _Generation += 1
 
             End SyncLock
+            If lLiefNoch Then RaiseEvent LadenBeendet()
 
         End Sub
 
