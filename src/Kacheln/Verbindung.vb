@@ -56,7 +56,7 @@ Namespace Kacheln
             ' shared client carries no state from one service to the next. Without decompression,
             ' the bytes arrive as the server sent them. At most 12 parallel connections go to each
             ' host.
-            Dim Handler As New HttpClientHandler() With {.AllowAutoRedirect = False, .AutomaticDecompression = DecompressionMethods.None, .UseCookies = False, .MaxConnectionsPerServer = 12}
+            Dim Handler As New HttpClientHandler() With {.AllowAutoRedirect = False, .AutomaticDecompression = DecompressionMethods.None, .UseCookies = False, .MaxConnectionsPerServer = KachelAbruf.Verbindungen}
             If (Vermittlung IsNot Nothing) Then Handler.Proxy = Vermittlung
             If (Anmeldung IsNot Nothing) Then Handler.Credentials = Anmeldung
             Handler.ServerCertificateCustomValidationCallback = AddressOf PruefeZertifikat

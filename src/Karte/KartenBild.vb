@@ -74,7 +74,7 @@ Namespace Karte
                 UntenRechts = New KachelPunkt(Mitte.X + (ZielBreite / 2), Mitte.Y + (ZielHoehe / 2))
                 ' A window more than twice the target size is only remembered. Later lower zooms
                 ' overwrite it, and it is used only if no zoom fits directly.
-                If AufAusschnittZoomen AndAlso (ZielBreite > Breite * 2L OrElse ZielHoehe > Hoehe * 2L) Then
+                If AufAusschnittZoomen AndAlso (ZielBreite > Breite * CLng(HoechstensUeberaufloesung) OrElse ZielHoehe > Hoehe * CLng(HoechstensUeberaufloesung)) Then
                     UeberschussZoom = Zoom
                     UeberschussObenLinks = ObenLinks
                     UeberschussUntenRechts = UntenRechts

@@ -620,7 +620,7 @@ Namespace Steuerung
         Private Shared Function AufBildschirmBegrenzt(Wert As Long) As Integer
             ' 2^30 - 1 (also 1 Stufe Reserve) nach beiden Seiten. Da die Größe schon vorher
             ' skaliert wird ist das ausreichend
-            Return CInt(Math.Max(-CLng(1073741823), Math.Min(CLng(1073741823), Wert)))
+            Return CInt(Math.Max(-1073741823, Math.Min(1073741823, Wert)))
         End Function
 
         ''' <summary>
@@ -1318,16 +1318,16 @@ Namespace Steuerung
         Private Sub ZeichneMassstab(Zeichenflaeche As Drawing.Graphics)
 
             ' Position der Leiste in der Zeichenfläche
-            Dim iUnten As Integer = Height - 6 - Leistenhoehe
+            Dim iUnten As Integer = Height - Randabstand - Leistenhoehe
             ' und die Höhe innerhalb der Leiste
             Dim iBalken As Integer = iUnten + 9
 
             ' Zwei Punkte im Abstand von 100 Pixeln
-            Dim oLinks As PunktLatLng = NachKoordinate(6, iBalken)
+            Dim oLinks As PunktLatLng = NachKoordinate(Randabstand, iBalken)
             ' This is the ground distance of 100 pixels at the height of the bar, at the left edge
             ' where the bar is drawn. An empty coordinate means there is no service, and then no
             ' bar is drawn.
-            Dim oRechts As PunktLatLng = NachKoordinate(6 + 100, iBalken)
+            Dim oRechts As PunktLatLng = NachKoordinate(Randabstand + Balkenbreite, iBalken)
             If oLinks.IstLeer OrElse oRechts.IstLeer Then Return
 
             ' Entfernung in Metern
@@ -1335,10 +1335,10 @@ Namespace Steuerung
             If dEntfernung <= 0 Then Return
 
             ' Meter je Pixel
-            Dim dMeterJePix As Double = dEntfernung / 100
+            Dim dMeterJePix As Double = dEntfernung / Balkenbreite
 
             ' Runde Zahl als Maßangabe bei dem entsprechenden Zoom
-            Dim dZahl As Double = RundeLaenge(dMeterJePix * 100)
+            Dim dZahl As Double = RundeLaenge(dMeterJePix * Balkenbreite)
             ' Example: 100 px = 347 m gives 3.47 m per pixel, rounded down to 200 m, so the bar is
             ' 200 / 3.47 ≈ 58 px. Since values round down to 1, 2 or 5 × 10^n, the bar is always
             ' 40 to 100 px long.
@@ -1354,7 +1354,7 @@ Namespace Steuerung
             Dim iBreite As Integer = CInt(Math.Ceiling(Zeichenflaeche.MeasureString(sLaengentext, Font).Width))
             ' The box holds a 6 px left margin, the bar, a 4 px gap, the text and a 6 px right
             ' margin.
-            Dim oLeistenFeld As New Drawing.Rectangle(6, iUnten, iBalkenlaenge + iBreite + 16, Leistenhoehe)
+            Dim oLeistenFeld As New Drawing.Rectangle(Randabstand, iUnten, iBalkenlaenge + iBreite + 16, Leistenhoehe)
 
             ' Feld zeichnen
             ZeichneFeld(Zeichenflaeche, oLeistenFeld)
@@ -1412,13 +1412,13 @@ Namespace Steuerung
 
             ' Breite des Leistenfeldes bestimmen
             Dim iLeistenbreite12 As Integer = iBreite + 12
-            Dim oLeistenFeld As New Drawing.Rectangle(Width - 6 - iLeistenbreite12,
-                                                      Height - 6 - Leistenhoehe,
+            Dim oLeistenFeld As New Drawing.Rectangle(Width - Randabstand - iLeistenbreite12,
+                                                      Height - Randabstand - Leistenhoehe,
                                                       iLeistenbreite12,
                                                       Leistenhoehe)
             ' Without room for the 6 px margin left of the credits, nothing is drawn and no links
             ' are recorded.
-            If oLeistenFeld.X < 6 Then Return
+            If oLeistenFeld.X < Randabstand Then Return
 
             ' feld
             ZeichneFeld(Zeichenflaeche, oLeistenFeld)
@@ -1498,7 +1498,7 @@ Namespace Steuerung
             ' Example: three lines with a font height of 13 give a line height of 15 and a box 3 ×
             ' 15 + 6 = 51 px high. The width is limited to the control width minus 12; the height
             ' is not limited.
-            Dim oFeld As New Drawing.Rectangle(Width - 6 - iBreite12, 6, iBreite12, iGesamthoehe)
+            Dim oFeld As New Drawing.Rectangle(Width - Randabstand - iBreite12, Randabstand, iBreite12, iGesamthoehe)
 
             ' feld
             ZeichneFeld(Zeichenflaeche, oFeld)
@@ -2588,7 +2588,7 @@ Namespace Steuerung
                 Dim oRechts As PunktLatLng = Dienst.Projektion.NachKoordinate(oMtm.X + 32, oMtm.Y, iEbene)
 
                 ' Wie grob ist das da
-                Dim dGradJePix As Double = Math.Abs(oRechts.Lng - oLinks.Lng) / CDbl(64)
+                Dim dGradJePix As Double = Math.Abs(oRechts.Lng - oLinks.Lng) / 64
                 If dGradJePix <= 0 Then Continue For
 
                 ' Kandidat?
