@@ -31,8 +31,7 @@ Namespace Geometrie
             ' Oben becomes the anchor latitude, and the extents are positive when Rechts > Links
             ' and Oben > Unten. Example: Links 6, Oben 52, Rechts 8, Unten 50 gives Lat 52, Lng 6,
             ' Breite 2, Hoehe 2.
-            Dim neu As New RechteckLatLng(Oben, Links, Rechts - Links, Oben - Unten)
-            Return neu
+            Return New RechteckLatLng(Oben, Links, Rechts - Links, Oben - Unten)
         End Function
 
         Public ReadOnly Property Links As Double
@@ -62,15 +61,13 @@ Namespace Geometrie
 
         Public ReadOnly Property EckeObenLinks As PunktLatLng
             Get
-                Dim neu As New PunktLatLng(Lat, Lng)
-                Return neu
+                Return New PunktLatLng(Lat, Lng)
             End Get
         End Property
 
         Public ReadOnly Property EckeUntenRechts As PunktLatLng
             Get
-                Dim neu As New PunktLatLng(Unten, Rechts)
-                Return neu
+                Return New PunktLatLng(Unten, Rechts)
             End Get
         End Property
 
