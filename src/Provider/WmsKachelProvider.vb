@@ -211,15 +211,15 @@ Namespace Provider
         End Function
 
         Private Function Anfrage(Kachel As KachelPunkt, Zoom As Integer, Ebene As String) As String
-            Dim TileLinksUnten As Double
-            Dim TileRechtsUnten As Double
-            Dim TileLinksOben As Double
-            Dim TileRechtsOben As Double
+            Dim Links As Double
+            Dim Unten As Double
+            Dim Rechts As Double
+            Dim Oben As Double
             ' A blank base address gives "" as the tile address, and that "" is also stored as
             ' LetzteAnschrift.
             If Grundanschrift.Trim() = "" Then Return ""
 
-            _Projektion.MeterRechteck(Kachel, Zoom, TileLinksUnten, TileRechtsUnten, TileLinksOben, TileRechtsOben)
+            _Projektion.MeterRechteck(Kachel, Zoom, Links, Unten, Rechts, Oben)
 
             Dim KachelGroesze As Long = _Projektion.KachelGroesse.Breite
 
@@ -241,15 +241,15 @@ Namespace Provider
             ' than CRS:84. The Trim and ToUpperInvariant mean "crs:84" also keeps the normal
             ' order.
             If AchsenGedreht() Then
-                s.Append(Zahl(TileRechtsUnten)).Append(",")     ' y_min
-                s.Append(Zahl(TileLinksUnten)).Append(",")      ' x_min
-                s.Append(Zahl(TileRechtsOben)).Append(",")      ' y_max
-                s.Append(Zahl(TileLinksOben)).Append("&")       ' x_max
+                s.Append(Zahl(Unten)).Append(",")      ' y_min
+                s.Append(Zahl(Links)).Append(",")      ' x_min
+                s.Append(Zahl(Oben)).Append(",")       ' y_max
+                s.Append(Zahl(Rechts)).Append("&")     ' x_max
             Else
-                s.Append(Zahl(TileLinksUnten)).Append(",")      ' x_min
-                s.Append(Zahl(TileRechtsUnten)).Append(",")     ' y_min
-                s.Append(Zahl(TileLinksOben)).Append(",")       ' x_max
-                s.Append(Zahl(TileRechtsOben)).Append("&")      ' y_max
+                s.Append(Zahl(Links)).Append(",")      ' x_min
+                s.Append(Zahl(Unten)).Append(",")      ' y_min
+                s.Append(Zahl(Rechts)).Append(",")     ' x_max
+                s.Append(Zahl(Oben)).Append("&")       ' y_max
             End If
 
             ' WIDTH and HEIGHT both use Breite, so the request is always square, e.g. 256 gives
@@ -330,16 +330,16 @@ Namespace Provider
         ''' wobei die Freifarben durchscheinen.
         ''' </summary>
         Private Function Zusammenlegen(Unterste As Byte(), Kachel As KachelPunkt, Zoom As Integer) As Byte()
-            Dim UNZ = Kacheln.KachelAbruf.AlsBild(Unterste)
+            Dim Unten = Kacheln.KachelAbruf.AlsBild(Unterste)
             ' If the base bytes cannot be decoded as an image, they are returned as fetched.
-            If UNZ Is Nothing Then Return Unterste
+            If Unten Is Nothing Then Return Unterste
 
             Try
                 ' The canvas takes its size from the base image and uses 32-bit ARGB, so
                 ' see-through pixels stay see-through through the PNG save below.
-                Using Datei = New Bitmap(UNZ.Width, UNZ.Height, Imaging.PixelFormat.Format32bppArgb)
-                    Using Stift = Graphics.FromImage(Datei)
-                        Zeichne(Stift, UNZ, Freifarbe)
+                Using Ausgabe = New Bitmap(Unten.Width, Unten.Height, Imaging.PixelFormat.Format32bppArgb)
+                    Using Zeichenflaeche = Graphics.FromImage(Ausgabe)
+                        Zeichne(Zeichenflaeche, Unten, Freifarbe)
 
                         If Zusatzebenen.Trim() <> "" Then
                             ' Layers are drawn in list order, so later names cover earlier ones.
@@ -369,7 +369,7 @@ Namespace Provider
                                     ' A FreifarbeZusatz of 0 falls back to Freifarbe. With
                                     ' Freifarbe = &HFFFFFF and FreifarbeZusatz = 0, white also
                                     ' disappears from every extra layer.
-                                    Zeichne(Stift, BILD, If(FreifarbeZusatz <> 0, FreifarbeZusatz, Freifarbe))
+                                    Zeichne(Zeichenflaeche, BILD, If(FreifarbeZusatz <> 0, FreifarbeZusatz, Freifarbe))
                                 Finally
                                     BILD.Dispose()
                                 End Try
@@ -377,9 +377,9 @@ Namespace Provider
                         End If
                     End Using
 
-                    Using Spur = New MemoryStream()
-                        Datei.Save(Spur, Imaging.ImageFormat.Png)
-                        Return Spur.ToArray()
+                    Using Speicher = New MemoryStream()
+                        Ausgabe.Save(Speicher, Imaging.ImageFormat.Png)
+                        Return Speicher.ToArray()
                     End Using
                 End Using
             Catch
@@ -387,30 +387,30 @@ Namespace Provider
                 ' all extra layers already drawn.
                 Return Unterste
             Finally
-                ' UNZ is disposed on every path, including the Return inside the Using blocks.
-                UNZ.Dispose()
+                ' Unten is disposed on every path, including the Return inside the Using blocks.
+                Unten.Dispose()
             End Try
 
         End Function
 
         ''' <summary>
-        ''' Zeichnet das Bild auf Stift, sodass die Freifarbe durchscheint.
+        ''' Zeichnet das Bild auf die Zeichenfläche, sodass die Freifarbe durchscheint.
         ''' </summary>
-        Private Shared Sub Zeichne(Stift As Graphics, Bild As Image, Freifarbe As Integer)
+        Private Shared Sub Zeichne(Zeichenflaeche As Graphics, Bild As Image, Freifarbe As Integer)
             If Freifarbe = 0 Then
-                Stift.DrawImage(Bild, 0, 0, Bild.Width, Bild.Height)
+                Zeichenflaeche.DrawImage(Bild, 0, 0, Bild.Width, Bild.Height)
             Else
                 ' Only a Bitmap can be made see-through here. Any other image is drawn fully
                 ' opaque.
                 Dim Bitbild = TryCast(Bild, Bitmap)
                 If Bitbild Is Nothing Then
-                    Stift.DrawImage(Bild, 0, 0, Bild.Width, Bild.Height)
+                    Zeichenflaeche.DrawImage(Bild, 0, 0, Bild.Width, Bild.Height)
                 Else
                     ' FromWin32 reads the value as 0x00BBGGRR, so &H0000FF is red and &HFFFFFF is
                     ' white. Because 0 means "no colour", black can never be made see-through.
                     ' MakeTransparent changes this bitmap itself.
                     Bitbild.MakeTransparent(Drawing.ColorTranslator.FromWin32(Freifarbe))
-                    Stift.DrawImage(Bitbild, 0, 0, Bitbild.Width, Bitbild.Height)
+                    Zeichenflaeche.DrawImage(Bitbild, 0, 0, Bitbild.Width, Bitbild.Height)
                 End If
             End If
         End Sub
