@@ -259,10 +259,10 @@ Namespace Provider
         ' same identity.
         Dim Wert As String = Name.Trim.ToLowerInvariant
         If Wert = "" Then Return Guid.Empty
-        Using Alt5 As MD5 = MD5.Create()
+        Using Streuung As MD5 = MD5.Create()
           ' The 16-byte MD5 digest exactly fills the 16-byte Guid constructor. The same name
           ' always gives the same Guid.
-          Return New Guid(Alt5.ComputeHash(Encoding.UTF8.GetBytes(Wert)))
+          Return New Guid(Streuung.ComputeHash(Encoding.UTF8.GetBytes(Wert)))
         End Using
       Catch
         Return Guid.Empty
@@ -361,12 +361,12 @@ Namespace Provider
       Try
         ' Tile numbers are scaled to pixel coordinates by the tile width. With width 256, tiles 1
         ' to 2 span pixels 256 to 768, so MaxX + 1 gives the far edge of the last tile.
-        Dim KongruenzGeradeZahl As Long = Projektion.KachelGroesse.Breite
-        Dim WSO As PunktLatLng = Projektion.NachKoordinate(MinX * KongruenzGeradeZahl, MinY * KongruenzGeradeZahl, Zoom)
-        Dim ONW As PunktLatLng = Projektion.NachKoordinate((MaxX + 1) * KongruenzGeradeZahl, (MaxY + 1) * KongruenzGeradeZahl, Zoom)
+        Dim Kachelbreite As Long = Projektion.KachelGroesse.Breite
+        Dim ObenLinks As PunktLatLng = Projektion.NachKoordinate(MinX * Kachelbreite, MinY * Kachelbreite, Zoom)
+        Dim UntenRechts As PunktLatLng = Projektion.NachKoordinate((MaxX + 1) * Kachelbreite, (MaxY + 1) * Kachelbreite, Zoom)
         ' The first point is the top-left corner and the second the bottom-right, matching the
         ' west, north, east, south order used with AusKanten above.
-        Return RechteckLatLng.AusKanten(WSO.Lng, WSO.Lat, ONW.Lng, ONW.Lat)
+        Return RechteckLatLng.AusKanten(ObenLinks.Lng, ObenLinks.Lat, UntenRechts.Lng, UntenRechts.Lat)
       Catch
         Return RechteckLatLng.Leer
       End Try
@@ -417,17 +417,17 @@ Namespace Provider
     Private Function AusBaum(Kachel As KachelPunkt, Zoom As Integer) As Byte()
       ' Builds the path zoom\column\row without an extension. Rows count from the top, as stored
       ' by the folder layout.
-      Dim Datei As String = _Verzeichnis &
+      Dim Rumpf As String = _Verzeichnis &
         Zoom.ToString(Globalization.CultureInfo.InvariantCulture) & "\" &
         Kachel.X.ToString(Globalization.CultureInfo.InvariantCulture) & "\" &
         Kachel.Y.ToString(Globalization.CultureInfo.InvariantCulture)
       ' The first existing file in Endungen order wins, so .png is taken before .jpg.
       For Each Endung In Endungen
-        Dim Rumpf As String = Datei & Endung
-        If Not File.Exists(Rumpf) Then Continue For
+        Dim Datei As String = Rumpf & Endung
+        If Not File.Exists(Datei) Then Continue For
         ' Daten herausgeben
         Try
-          Return File.ReadAllBytes(Rumpf)
+          Return File.ReadAllBytes(Datei)
         Catch
           ' A read failure returns Nothing without trying the remaining extensions.
           Return Nothing
