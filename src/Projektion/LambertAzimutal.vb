@@ -52,7 +52,7 @@ Namespace Projektion
             Dim beta1 As Double = Lat * Math.PI / 180
             ' This is the longitude difference to the central meridian, in radians and wrapped
             ' into -pi..pi.
-            Dim Mittelquotient As Double = Bogenabstand(Lng)
+            Dim Laengenabstand As Double = Bogenabstand(Lng)
             Dim m1 As Double = _Koerper.Flaechenmass(beta1)
             If _AmPol Then
                 ' polständige Form
@@ -61,19 +61,19 @@ Namespace Projektion
                 ' itself. Clamping keeps the square root from returning NaN.
                 If x2 < 0 Then x2 = 0
                 Dim r As Double = _Koerper.A * Math.Sqrt(x2)
-                Ost = _Ostwert + r * Math.Sin(Mittelquotient)
-                Nord = _Nordwert - _Polrichtung * r * Math.Cos(Mittelquotient)
+                Ost = _Ostwert + r * Math.Sin(Laengenabstand)
+                Nord = _Nordwert - _Polrichtung * r * Math.Cos(Laengenabstand)
             Else
                 ' authalische Breite
                 Dim beta2 As Double = Math.Asin(Math.Max(-1, Math.Min(1, (m1 / _qp))))
                 ' This value is 1 plus the cosine of the angular distance from the origin. It
                 ' falls to 0 only at the antipode.
-                Dim cosz As Double = 1 + Math.Sin(_Beta0) * Math.Sin(beta2) + Math.Cos(_Beta0) * Math.Cos(beta2) * Math.Cos(Mittelquotient)
+                Dim cosz As Double = 1 + Math.Sin(_Beta0) * Math.Sin(beta2) + Math.Cos(_Beta0) * Math.Cos(beta2) * Math.Cos(Laengenabstand)
                 ' der Gegenpunkt des Ursprungs hat kein Bild
                 If cosz <= 0 Then Throw New Proj4Ausnahme("Der Punkt liegt dem Ursprung der Abbildung genau gegenüber und hat dort kein Bild.", "+proj=laea")
                 Dim r As Double = _Rq * Math.Sqrt(2 / cosz)
-                Ost = _Ostwert + r * _D * Math.Cos(beta2) * Math.Sin(Mittelquotient)
-                Nord = _Nordwert + r / _D * (Math.Cos(_Beta0) * Math.Sin(beta2) - Math.Sin(_Beta0) * Math.Cos(beta2) * Math.Cos(Mittelquotient))
+                Ost = _Ostwert + r * _D * Math.Cos(beta2) * Math.Sin(Laengenabstand)
+                Nord = _Nordwert + r / _D * (Math.Cos(_Beta0) * Math.Sin(beta2) - Math.Sin(_Beta0) * Math.Cos(beta2) * Math.Cos(Laengenabstand))
             End If
         End Sub
 

@@ -133,11 +133,11 @@ Namespace Projektion
                                  ByRef Rechts As Double, ByRef Oben As Double)
             ' The tile edge in map units is the resolution times the tile width. Tiles count right
             ' from UrsprungX and down from UrsprungY, so 2.8 m and 256 pixels give 716.8 m.
-            Dim a As Double = Aufloesung(Zoom) * _KachelGroesse.Breite
-            Links = _UrsprungX + (Kachel.X * a)
-            Rechts = Links + a
-            Oben = _UrsprungY - (Kachel.Y * a)
-            Unten = Oben - a
+            Dim Kante As Double = Aufloesung(Zoom) * _KachelGroesse.Breite
+            Links = _UrsprungX + (Kachel.X * Kante)
+            Rechts = Links + Kante
+            Oben = _UrsprungY - (Kachel.Y * Kante)
+            Unten = Oben - Kante
         End Sub
 
         Public Function Aufloesung(Zoom As Integer) As Double
@@ -169,22 +169,22 @@ Namespace Projektion
         Public Overrides Function NachBildpunkt(Lat As Double, Lng As Double, Zoom As Integer) As KachelPunkt
             ' Datumswechsel, danach Abbildung in Meter und Verschiebung zum Ursprung
             If Double.IsNaN(Lat) OrElse Double.IsNaN(Lng) Then Return New KachelPunkt(-10000, -10000)
-            Dim NordBreite As Double = Lat
-            Dim NordLaenge As Double = Lng
+            Dim Breite As Double = Lat
+            Dim Laenge As Double = Lng
             ' The datum shift runs from WGS 84 to the target ellipsoid before projecting. Without
             ' one, the input degrees are projected unchanged.
             If _Wechsel IsNot Nothing Then _Wechsel.Rechne(Lat, Lng,
                                                           Ellipsoid.Wgs84, _Ziel,
-                                                          NordBreite, NordLaenge)
-            Dim u As Double, v As Double
-            Me._Abbildung.NachMeter(NordBreite, NordLaenge, u, v)
+                                                          Breite, Laenge)
+            Dim Ost As Double, Nord As Double
+            Me._Abbildung.NachMeter(Breite, Laenge, Ost, Nord)
 
-            Dim j As Double = Aufloesung(Zoom)
-            If j = 0 Then Return New KachelPunkt(-10000, -10000)
+            Dim EinheitenJeBildpunkt As Double = Aufloesung(Zoom)
+            If EinheitenJeBildpunkt = 0 Then Return New KachelPunkt(-10000, -10000)
             ' Flooring gives the pixel that contains the point, unlike the rounding used in
             ' MercatorProjektion. Y grows downwards from UrsprungY.
-            Return New KachelPunkt(CLng(Math.Floor((u - _UrsprungX) / j)),
-                                   CLng(Math.Floor((_UrsprungY - v) / j)))
+            Return New KachelPunkt(CLng(Math.Floor((Ost - _UrsprungX) / EinheitenJeBildpunkt)),
+                                   CLng(Math.Floor((_UrsprungY - Nord) / EinheitenJeBildpunkt)))
         End Function
 
         ''' <summary>
@@ -193,23 +193,23 @@ Namespace Projektion
         Public Overrides Function NachKoordinate(X As Long, Y As Long, Zoom As Integer) As PunktLatLng
             ' Ursprung zurückverschieben, danach Abbildung zurück in Grad,
             ' danach Datumswechsel
-            Dim j As Double = Aufloesung(Zoom)
+            Dim EinheitenJeBildpunkt As Double = Aufloesung(Zoom)
             ' Leer is returned for a negative zoom or an empty scale list.
-            If j = 0 Then Return PunktLatLng.Leer
+            If EinheitenJeBildpunkt = 0 Then Return PunktLatLng.Leer
             ' This is the top-left corner of the pixel, not its centre.
-            Dim qu As Double = (X * j) + _UrsprungX
-            Dim qv As Double = _UrsprungY - (Y * j)
-            Dim nbz As Double, nbl As Double
-            Me._Abbildung.NachGrad(qu, qv, nbz, nbl)
+            Dim Ost As Double = (X * EinheitenJeBildpunkt) + _UrsprungX
+            Dim Nord As Double = _UrsprungY - (Y * EinheitenJeBildpunkt)
+            Dim Breite As Double, Laenge As Double
+            Me._Abbildung.NachGrad(Ost, Nord, Breite, Laenge)
             If _Wechsel IsNot Nothing Then
                 Dim b As Double, l As Double
                 ' This mirrors NachBildpunkt by shifting back from the target ellipsoid to WGS 84.
-                _Wechsel.RechneZurueck(nbz, nbl,
+                _Wechsel.RechneZurueck(Breite, Laenge,
                                        _Ziel, Ellipsoid.Wgs84,
                                        b, l)
-                nbz = b : nbl = l
+                Breite = b : Laenge = l
             End If
-            Return New PunktLatLng(nbz, nbl)
+            Return New PunktLatLng(Breite, Laenge)
         End Function
 
         Public Overrides Function KachelRaster(Zoom As Integer) As KachelGroesse
