@@ -73,7 +73,7 @@ Namespace Kacheln
             Dim Anfrage As HttpRequestMessage = request
             Dim Antwort As HttpResponseMessage = Await MyBase.SendAsync(Anfrage, cancellationToken).ConfigureAwait(False)
             ' This counts requests sent, starting with the first.
-            Dim Sprunge As Integer = 1
+            Dim Spruenge As Integer = 1
             Dim Ziel As Uri = Weiterleitungsziel(Anfrage, Antwort)
             While (Ziel IsNot Nothing)
                 Anfrage = Folgeanfrage(Anfrage, Antwort.StatusCode, Ziel)
@@ -81,10 +81,10 @@ Namespace Kacheln
                 ' for the whole chain.
                 Antwort.Dispose()
                 Antwort = Await MyBase.SendAsync(Anfrage, cancellationToken).ConfigureAwait(False)
-                Sprunge += 1
+                Spruenge += 1
                 ' The check comes after the send, so the response to the last allowed request is
                 ' returned without asking whether it redirects again.
-                If (Sprunge > MaxSpruenge) Then Exit While
+                If (Spruenge > MaxSpruenge) Then Exit While
                 Ziel = Weiterleitungsziel(Anfrage, Antwort)
             End While
             Return Antwort

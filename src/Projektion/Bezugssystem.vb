@@ -524,8 +524,8 @@ Namespace Kacheln
                 ' The stream is deliberately not disposed. An image from Image.FromStream keeps
                 ' reading from its stream for its whole lifetime, so closing it here would break
                 ' later drawing of the tile.
-                Dim Keller = New IO.MemoryStream(Daten)
-                Return Drawing.Image.FromStream(Keller)
+                Dim Strom = New IO.MemoryStream(Daten)
+                Return Drawing.Image.FromStream(Strom)
             Catch
                 Return Nothing
             End Try

@@ -1424,11 +1424,11 @@ Namespace Steuerung
             ZeichneFeld(Zeichenflaeche, oLeistenFeld)
 
             ' Schreiben
-            Dim yText As Integer = oLeistenFeld.X + 6
+            Dim xText As Integer = oLeistenFeld.X + 6
             ' Pieces are measured and drawn with GenericTypographic, the same format Breite uses.
             ' They join without gaps, and each link box matches its drawn text; link boxes span
             ' the full height of the bar.
-            Dim yMitte As Integer = oLeistenFeld.Y + 1
+            Dim yText As Integer = oLeistenFeld.Y + 1
             ' Den Text stückweise auftragen
             For Each oStueckchen In Zerlege(sQuellenvermerk)
 
@@ -1441,7 +1441,7 @@ Namespace Steuerung
                     ' Einfacher Text
                     Using oPinsel As New Drawing.SolidBrush(Drawing.Color.FromArgb(80, 80, 80))
                         Zeichenflaeche.DrawString(oStueckchen.Text, Font, oPinsel,
-                                                  New Drawing.PointF(yText, yMitte), Drawing.StringFormat.GenericTypographic)
+                                                  New Drawing.PointF(xText, yText), Drawing.StringFormat.GenericTypographic)
                     End Using
 
                 Else
@@ -1451,18 +1451,18 @@ Namespace Steuerung
                         ' An underlined font is created for each link and disposed after drawing.
                         Using oHervor As New Drawing.Font(Font, Font.Style Or Drawing.FontStyle.Underline)
                             Zeichenflaeche.DrawString(oStueckchen.Text, oHervor, oPinsel,
-                                                      New Drawing.PointF(yText, yMitte), Drawing.StringFormat.GenericTypographic)
+                                                      New Drawing.PointF(xText, yText), Drawing.StringFormat.GenericTypographic)
                         End Using
                     End Using
 
                     ' Verweis eintragen
-                    _Quellenlinks.Add(New Quellenlink With {.Feld = New Drawing.Rectangle(yText, oLeistenFeld.Y, iStueckbreite, oLeistenFeld.Height),
+                    _Quellenlinks.Add(New Quellenlink With {.Feld = New Drawing.Rectangle(xText, oLeistenFeld.Y, iStueckbreite, oLeistenFeld.Height),
                                                             .Adresse = oStueckchen.Adresse})
 
                 End If
 
                 ' und nach rechts rüber rutschen
-                yText += iStueckbreite
+                xText += iStueckbreite
 
             Next oStueckchen
 
@@ -1651,18 +1651,18 @@ Namespace Steuerung
             ' Die Bögen brauchen den Durchmesser. Ist das Feld dafür zu klein,
             ' wird ein einfaches Rechteck geliefert.
             Dim oGrafikpfad As New Drawing2D.GraphicsPath()
-            Dim iHalb2 As Integer = Radius * 2
+            Dim iDurchmesser As Integer = Radius * 2
             ' The arcs need the diameter. A radius of 4 requires a field larger than 8 × 8,
             ' otherwise a plain rectangle is used. The caller disposes the path.
-            If iHalb2 > 0 AndAlso Feld.Width > iHalb2 AndAlso Feld.Height > iHalb2 Then
+            If iDurchmesser > 0 AndAlso Feld.Width > iDurchmesser AndAlso Feld.Height > iDurchmesser Then
                 ' Bogen links oben
-                oGrafikpfad.AddArc(Feld.X, Feld.Y, iHalb2, iHalb2, 180, 90)
+                oGrafikpfad.AddArc(Feld.X, Feld.Y, iDurchmesser, iDurchmesser, 180, 90)
                 ' Bogen rechts oben
-                oGrafikpfad.AddArc(Feld.Right - iHalb2, Feld.Y, iHalb2, iHalb2, 270, 90)
+                oGrafikpfad.AddArc(Feld.Right - iDurchmesser, Feld.Y, iDurchmesser, iDurchmesser, 270, 90)
                 ' Bogen rechts unten
-                oGrafikpfad.AddArc(Feld.Right - iHalb2, Feld.Bottom - iHalb2, iHalb2, iHalb2, 0, 90)
+                oGrafikpfad.AddArc(Feld.Right - iDurchmesser, Feld.Bottom - iDurchmesser, iDurchmesser, iDurchmesser, 0, 90)
                 ' Bogen links unten
-                oGrafikpfad.AddArc(Feld.X, Feld.Bottom - iHalb2, iHalb2, iHalb2, 90, 90)
+                oGrafikpfad.AddArc(Feld.X, Feld.Bottom - iDurchmesser, iDurchmesser, iDurchmesser, 90, 90)
                 ' Schließen, also voller Rand
                 oGrafikpfad.CloseFigure()
             Else
@@ -2112,7 +2112,7 @@ Namespace Steuerung
                                          VieleckAn(Stelle), Nothing)
 
             ' Markierung gewechselt ?
-            Dim lNixLosWarHier As Boolean = False
+            Dim lMarkierungGewechselt As Boolean = False
 
             ' Betreten/Verlassen Markierung
             If oMarkierung IsNot _UnterZeigerMarkierung Then
@@ -2123,7 +2123,7 @@ Namespace Steuerung
                 If oMarkierung IsNot Nothing Then RaiseEvent MarkierungBetreten(oMarkierung)
                 ' Only a marker change triggers a repaint, because only hints with
                 ' HinweisArt.BeiBeruehrung depend on the hovered item.
-                lNixLosWarHier = True
+                lMarkierungGewechselt = True
             End If
 
             ' Betreten/Verlassen Linienzug
@@ -2141,7 +2141,7 @@ Namespace Steuerung
             End If
 
             ' Neu zeichnen, falls sich die Markierung geändert hat (Hinweise)
-            If lNixLosWarHier Then Invalidate()
+            If lMarkierungGewechselt Then Invalidate()
 
         End Sub
 #End Region

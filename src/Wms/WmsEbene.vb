@@ -164,10 +164,10 @@ Public NotInheritable Class WmsEbene
             Dim Ausdehnung = WmsAusdehnung.AusXml(KnotenAusdehnung)
             If Ausdehnung IsNot Nothing Then e.Ausdehnungen.Add(Ausdehnung)
         Next KnotenAusdehnung
-        For Each KnotenAusdehnung In Knoten.Elements(XName.Get("Style", Namensraum))
-            Dim Ausdehnung = WmsDarstellung.AusXml(KnotenAusdehnung, Namensraum)
-            If Ausdehnung IsNot Nothing Then e.Darstellungen.Add(Ausdehnung)
-        Next KnotenAusdehnung
+        For Each KnotenDarstellung In Knoten.Elements(XName.Get("Style", Namensraum))
+            Dim Darstellung = WmsDarstellung.AusXml(KnotenDarstellung, Namensraum)
+            If Darstellung IsNot Nothing Then e.Darstellungen.Add(Darstellung)
+        Next KnotenDarstellung
 
         ' Allgemeine geographische Ausdehnung zuweisen:
         e.GeographischeAusdehnung = LiesGeographischeAusdehnung(
