@@ -2582,10 +2582,10 @@ Namespace Steuerung
             For iEbene As Integer = Dienst.MinZoom To Dienst.MaxZoom
 
                 ' Weg zwischen Punkt links-rechts von der Mitte
-                Dim oMtm As KachelPunkt = Dienst.Projektion.NachBildpunkt(oMitte.Lat, oMitte.Lng, iEbene)
-                If oMtm.X = -10000D Then Continue For
-                Dim oLinks As PunktLatLng = Dienst.Projektion.NachKoordinate(oMtm.X - 32, oMtm.Y, iEbene)
-                Dim oRechts As PunktLatLng = Dienst.Projektion.NachKoordinate(oMtm.X + 32, oMtm.Y, iEbene)
+                Dim oPxMitte As KachelPunkt = Dienst.Projektion.NachBildpunkt(oMitte.Lat, oMitte.Lng, iEbene)
+                If oPxMitte.X = -10000D Then Continue For
+                Dim oLinks As PunktLatLng = Dienst.Projektion.NachKoordinate(oPxMitte.X - 32, oPxMitte.Y, iEbene)
+                Dim oRechts As PunktLatLng = Dienst.Projektion.NachKoordinate(oPxMitte.X + 32, oPxMitte.Y, iEbene)
 
                 ' Wie grob ist das da
                 Dim dGradJePix As Double = Math.Abs(oRechts.Lng - oLinks.Lng) / 64
